@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.Data.SQLite
 Imports System.Net.Sockets
 Imports System.Threading
