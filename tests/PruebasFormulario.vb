@@ -89,7 +89,8 @@ Public Class PruebasFormulario
 
     ' Thumbnails.DAT: records of 62 bytes and one more after the header, the id at 9 and the first block at 51.
     ' Thumbnails.BLB: blocks at 1024 * n - 512, the next block at 4, the length at 8 and the data after 18 bytes.
-    Private Shared Function EscribeBBDD(carpeta As String, imagen As Byte()) As String
+    Private Shared Function EscribeBBDD(carpeta As String) As String
+        Dim bytes = Imagen()
         Dim dat(4736 + 63 * 2 - 1) As Byte
         Text.Encoding.ASCII.GetBytes("0001").CopyTo(dat, 4736 + 9)
         BitConverter.GetBytes(1UI).CopyTo(dat, 4736 + 51)
@@ -98,9 +99,9 @@ Public Class PruebasFormulario
         Dim blb(2047) As Byte
         BitConverter.GetBytes(2UI).CopyTo(blb, 512 + 4)
         BitConverter.GetBytes(CUShort(1006)).CopyTo(blb, 512 + 8)
-        Array.Copy(imagen, 0, blb, 512 + 18, 1006)
-        BitConverter.GetBytes(CUShort(imagen.Length - 1006)).CopyTo(blb, 1536 + 8)
-        Array.Copy(imagen, 1006, blb, 1536 + 18, imagen.Length - 1006)
+        Array.Copy(bytes, 0, blb, 512 + 18, 1006)
+        BitConverter.GetBytes(CUShort(bytes.Length - 1006)).CopyTo(blb, 1536 + 8)
+        Array.Copy(bytes, 1006, blb, 1536 + 18, bytes.Length - 1006)
         File.WriteAllBytes(Path.Combine(carpeta, "Thumbnails.BLB"), blb)
         Return carpeta
     End Function
@@ -219,7 +220,7 @@ Public Class PruebasFormulario
 
     <Fact>
     Public Sub CargaBBDD()
-        Dim carpeta = EscribeBBDD(NuevaCarpeta(), Imagen)
+        Dim carpeta = EscribeBBDD(NuevaCarpeta())
         EnHiloUI(Sub()
                       Using formulario = Abre("", carpeta)
                           Pulsa(formulario, formulario.btnCargaDB)
@@ -230,7 +231,7 @@ Public Class PruebasFormulario
                           Pulsa(formulario, formulario.btnCargaDB)
                           Assert.Equal(Textos.ErrDDBBNotFound, formulario.stsStatus.Text)
                       End Using
-                      Dim vacia = EscribeBBDD(NuevaCarpeta(), Imagen)
+                      Dim vacia = EscribeBBDD(NuevaCarpeta())
                       File.WriteAllBytes(Path.Combine(vacia, "Thumbnails.DAT"), New Byte(4735) {})
                       Using formulario = Abre("", vacia)
                           Pulsa(formulario, formulario.btnCargaDB)
@@ -241,7 +242,7 @@ Public Class PruebasFormulario
 
     <Fact>
     Public Sub ActualizaTelefono()
-        Dim carpeta = EscribeBBDD(NuevaCarpeta(), Imagen)
+        Dim carpeta = EscribeBBDD(NuevaCarpeta())
         Directory.CreateDirectory(Path.Combine(carpeta, "Images", "Thumbnails"))
         File.WriteAllBytes(Path.Combine(carpeta, "Images", "Thumbnails", "0002f.jpg"), {1, 2, 3})
         EnHiloUI(Sub()
@@ -271,7 +272,7 @@ Public Class PruebasFormulario
 
     <Fact>
     Public Sub Cancela()
-        Dim carpeta = EscribeBBDD(NuevaCarpeta(), Imagen)
+        Dim carpeta = EscribeBBDD(NuevaCarpeta())
         EnHiloUI(Sub()
                       Using formulario = Abre(EscribeXML(carpeta), carpeta)
                           Pulsa(formulario, formulario.btnCargaXML)
