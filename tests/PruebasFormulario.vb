@@ -66,7 +66,7 @@ Public Class PruebasFormulario
     Private Shared Function EscribeXML(carpeta As String) As String
         Dim coleccion = <Collection>
                             <DVD>
-                                <ID>0001</ID><Title>Uno</Title><ProductionYear>1999</ProductionYear>
+                                <ID>0001</ID><Title>Uno</Title>
                                 <MediaTypes><DVD>true</DVD><HDDVD>false</HDDVD><BluRay>true</BluRay></MediaTypes>
                                 <Format><FormatVideoStandard>PAL</FormatVideoStandard><FormatAspectRatio>1.85</FormatAspectRatio>
                                     <FormatLetterBox>true</FormatLetterBox><Format16X9>true</Format16X9></Format>
@@ -80,7 +80,9 @@ Public Class PruebasFormulario
                                 <PurchaseInfo><ReceivedAsGift>true</ReceivedAsGift><GiftFrom FirstName="Rosa" LastName="Paz"/></PurchaseInfo>
                                 <LoanInfo><Loaned>true</Loaned><User FirstName="Juan" LastName="Vera"/></LoanInfo>
                             </DVD>
-                            <DVD><ID>0002</ID><Title>Dos</Title></DVD>
+                            <DVD><ID>0002</ID><Title>Dos</Title>
+                                <Actors><%= From i In Enumerable.Range(1, 12) Select <Actor FirstName="Actor" MiddleName="" LastName=<%= i %> Role=""/> %></Actors>
+                            </DVD>
                         </Collection>
         Dim archivo = Path.Combine(carpeta, "Collection.xml")
         coleccion.Save(archivo)
@@ -201,16 +203,16 @@ Public Class PruebasFormulario
     <Fact>
     Public Sub CuantosCastCrew()
         Dim carpeta = NuevaCarpeta()
-        Dim actores = Function(formulario As Formulario, cuantos As Integer) As Object
+        Dim actores = Function(formulario As Formulario, cuantos As Integer, disco As Integer) As String
                           formulario.cmbCuantos.SelectedIndex = cuantos
                           Pulsa(formulario, formulario.btnCargaXML)
-                          Return Discos(formulario.cargaDatos.ToArray).Rows(0)("actors")
+                          Return Discos(formulario.cargaDatos.ToArray).Rows(disco)("actors")
                       End Function
         EnHiloUI(Sub()
                       Using formulario = Abre(EscribeXML(carpeta), carpeta)
-                          Assert.Equal("", actores(formulario, 0))
-                          Assert.Equal("Ana M Ruiz (Eva)" + vbCrLf + vbCrLf + "Extras", actores(formulario, 2))
-                          Assert.Equal("Ana M Ruiz (Eva)" + vbCrLf + vbCrLf + "Extras" + vbCrLf + "Luis Gil", actores(formulario, 11))
+                          Assert.Equal("", actores(formulario, 0, 0))
+                          Assert.Equal("Ana M Ruiz (Eva)" + vbCrLf + vbCrLf + "Extras", actores(formulario, 2, 0))
+                          Assert.Equal(12, Split(actores(formulario, 11, 1), vbCrLf).Length) ' All keeps more than the largest number, 10
                           formulario.cmbCuantos.SelectedIndex = 1
                           Assert.Equal(Textos.cmbChanged, formulario.stsStatus.Text)
                           Assert.Null(formulario.cargaDatos)
