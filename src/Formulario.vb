@@ -414,6 +414,8 @@ Public Class Formulario
             End If
             handler.Close()
         Catch ex As ObjectDisposedException
+        Catch ex As SocketException
+            If handler IsNot Nothing Then handler.Close()
         End Try
     End Sub
 

@@ -268,6 +268,15 @@ Public Class PruebasFormulario
                           Assert.Empty(Pide("s"))
                           Espera(Function() formulario.btnUpdate.Enabled)
                           Assert.Equal(Textos.UpdateCompleted, formulario.stsStatus.Text)
+                          Dim oyente As New TcpListener(Net.IPAddress.Loopback, 0)
+                          oyente.Start()
+                          Dim aceptada = oyente.BeginAcceptSocket(Nothing, oyente)
+                          Dim cortada As New TcpClient("127.0.0.1", CType(oyente.LocalEndpoint, Net.IPEndPoint).Port) ' the phone drops the connection
+                          cortada.LingerState = New LingerOption(True, 0)
+                          cortada.Client.Close()
+                          aceptada.AsyncWaitHandle.WaitOne()
+                          formulario.AcceptCallback(aceptada)
+                          oyente.Stop()
                       End Using
                   End Sub)
     End Sub
