@@ -297,6 +297,7 @@ Public Class Formulario
         Try
             longitud = flujo.Length
             If longitud <= 4736 Then
+                flujo.Close()
                 lista = Nothing
                 bkgCargaDB.ReportProgress(100, My.Resources.ErrNoImages)
                 Exit Sub
@@ -484,6 +485,7 @@ Public Class Formulario
                 flujo.Close()
             End If
         Catch ex As Exception
+            If flujo IsNot Nothing Then flujo.Close()
             Return Nothing
         End Try
         Return retorno
