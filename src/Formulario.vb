@@ -273,7 +273,7 @@ Public Class Formulario
     End Sub
 
     Private Sub bkgCargaDB_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles bkgCargaDB.DoWork
-        Dim id(61) As Byte, streamPosicion As Integer, longitud As Long
+        Dim registro(61) As Byte, leidos As Integer, longitud As Long
         Dim nombre As String, posicion As UInt32, flujo As FileStream
 
         If lista IsNot Nothing Then
@@ -303,15 +303,15 @@ Public Class Formulario
                 Exit Sub
             End If
             flujo.Seek(4736, SeekOrigin.Begin)
-            streamPosicion = flujo.Read(id, 0, 62)
-            While streamPosicion <> 0
-                nombre = arrayAString(id)
-                posicion = BitConverter.ToUInt32(id, 51)
+            leidos = flujo.Read(registro, 0, 62)
+            While leidos <> 0
+                nombre = arrayAString(registro)
+                posicion = BitConverter.ToUInt32(registro, 51)
                 If Not lista.ContainsKey(nombre) And posicion <> 0 Then
                     lista.Add(nombre, posicion)
                 End If
-                streamPosicion = flujo.Read(id, 0, 1)
-                streamPosicion = flujo.Read(id, 0, 62)
+                leidos = flujo.Read(registro, 0, 1)
+                leidos = flujo.Read(registro, 0, 62)
                 bkgCargaDB.ReportProgress(CInt(flujo.Position / longitud * 100), My.Resources.Processing + " " + CInt(flujo.Position / longitud * 100).ToString + "%")
             End While
             flujo.Close()
@@ -439,7 +439,7 @@ Public Class Formulario
     End Function
 
     Public Function cargaImagen(UPC As String) As MemoryStream
-        Dim id(17) As Byte, bufer(1005) As Byte, retorno As MemoryStream = Nothing, tamano As UInt16
+        Dim cabecera(17) As Byte, bufer(1005) As Byte, retorno As MemoryStream = Nothing, tamano As UInt16
         Dim flujo As FileStream, longitud As Long, posicion, sigue As UInt32
         Dim posicionH As UInt32
 
@@ -455,12 +455,12 @@ Public Class Formulario
                         GoTo noImage
                     End If
                     flujo.Seek(-512 + 1024 * posicion, SeekOrigin.Begin)
-                    If flujo.Read(id, 0, 18) <> 18 Then
+                    If flujo.Read(cabecera, 0, 18) <> 18 Then
                         flujo.Close()
                         GoTo noImage
                     End If
-                    tamano = BitConverter.ToUInt16(id, 8)
-                    sigue = BitConverter.ToUInt32(id, 4)
+                    tamano = BitConverter.ToUInt16(cabecera, 8)
+                    sigue = BitConverter.ToUInt32(cabecera, 4)
                     If flujo.Read(bufer, 0, tamano) <> tamano Then
                         flujo.Close()
                         GoTo noImage
@@ -552,7 +552,7 @@ noImage:
 
     Private Function leeVideo(nodo As XmlNode) As String
         Dim video As String = "", aspectRatio As String
-        Dim pericia As ArrayList, perkia As ArrayList
+        Dim dimensiones As ArrayList, formatos As ArrayList
 
         If leeNodo(nodo, "MediaTypes/DVD") = "true" Then video = leeNodo(nodo, "Format/FormatVideoStandard")
         aspectRatio = leeNodo(nodo, "Format/FormatAspectRatio")
@@ -560,33 +560,33 @@ noImage:
             If video <> "" Then video += " "
             video += aspectRatio + ":1"
         End If
-        perkia = New ArrayList
-        If leeNodo(nodo, "Format/FormatPanAndScan") = "true" Then perkia.Add("Pan & Scan")
-        If leeNodo(nodo, "Format/FormatFullFrame") = "true" Then perkia.Add("Full Frame")
+        formatos = New ArrayList
+        If leeNodo(nodo, "Format/FormatPanAndScan") = "true" Then formatos.Add("Pan & Scan")
+        If leeNodo(nodo, "Format/FormatFullFrame") = "true" Then formatos.Add("Full Frame")
         If leeNodo(nodo, "Format/FormatLetterBox") = "true" Then
             If leeNodo(nodo, "Format/Format16X9") = "true" Then
-                perkia.Add("Anamorphic Widescreen")
+                formatos.Add("Anamorphic Widescreen")
             Else
-                perkia.Add("Widescreen")
+                formatos.Add("Widescreen")
             End If
         End If
-        If perkia.Count <> 0 Then
-            video += " (" + Join(perkia.ToArray, ", ") + ")"
+        If formatos.Count <> 0 Then
+            video += " (" + Join(formatos.ToArray, ", ") + ")"
         End If
-        pericia = New ArrayList
-        If leeNodo(nodo, "Format/Dimensions/Dim2D") = "true" Then pericia.Add("2D")
-        If leeNodo(nodo, "Format/Dimensions/Dim3DAnaglyph") = "true" Then pericia.Add("3D Anaglyph")
-        If leeNodo(nodo, "Format/Dimensions/Dim3DBluRay") = "true" Then pericia.Add("Blu-ray 3D")
-        If pericia.Count <> 0 Then
-            video += " - " + Join(pericia.ToArray, " / ")
+        dimensiones = New ArrayList
+        If leeNodo(nodo, "Format/Dimensions/Dim2D") = "true" Then dimensiones.Add("2D")
+        If leeNodo(nodo, "Format/Dimensions/Dim3DAnaglyph") = "true" Then dimensiones.Add("3D Anaglyph")
+        If leeNodo(nodo, "Format/Dimensions/Dim3DBluRay") = "true" Then dimensiones.Add("Blu-ray 3D")
+        If dimensiones.Count <> 0 Then
+            video += " - " + Join(dimensiones.ToArray, " / ")
         End If
-        perkia = New ArrayList
-        If leeNodo(nodo, "Format/ColorFormat/ClrColor") = "true" Then perkia.Add("Color")
-        If leeNodo(nodo, "Format/ColorFormat/ClrBlackAndWhite") = "true" Then perkia.Add("B&W")
-        If leeNodo(nodo, "Format/ColorFormat/ClrColorized") = "true" Then perkia.Add("Colorized")
-        If leeNodo(nodo, "Format/ColorFormat/ClrMixed") = "true" Then perkia.Add("Mixed")
-        If perkia.Count <> 0 Then
-            video += " - " + Join(perkia.ToArray, " / ")
+        formatos = New ArrayList
+        If leeNodo(nodo, "Format/ColorFormat/ClrColor") = "true" Then formatos.Add("Color")
+        If leeNodo(nodo, "Format/ColorFormat/ClrBlackAndWhite") = "true" Then formatos.Add("B&W")
+        If leeNodo(nodo, "Format/ColorFormat/ClrColorized") = "true" Then formatos.Add("Colorized")
+        If leeNodo(nodo, "Format/ColorFormat/ClrMixed") = "true" Then formatos.Add("Mixed")
+        If formatos.Count <> 0 Then
+            video += " - " + Join(formatos.ToArray, " / ")
         End If
         Return video
     End Function
@@ -616,13 +616,13 @@ noImage:
     End Function
 
     Private Function leeVarios(nodo As XmlNode, selector As String, separador As String) As String
-        Dim perkia As String = "", atributo As XmlNode
+        Dim varios As String = "", elemento As XmlNode
 
-        For Each atributo In nodo.SelectNodes(selector)
-            If perkia <> "" Then perkia += separador
-            perkia += atributo.InnerText
+        For Each elemento In nodo.SelectNodes(selector)
+            If varios <> "" Then varios += separador
+            varios += elemento.InnerText
         Next
-        Return perkia
+        Return varios
     End Function
 
     Private Function leeAttr(nodo As XmlNode, selector As String, attr As String) As String
