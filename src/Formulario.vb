@@ -1,7 +1,6 @@
 Option Compare Text
 
 Imports System.IO
-Imports System.Security
 Imports System.Net.Dns
 Imports System.Net.Sockets
 Imports System.Net
@@ -362,13 +361,13 @@ Public Class Formulario
     End Sub
 
     Private Sub bkgUpdate_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles bkgUpdate.DoWork
-        Dim localEndPoint As New System.Net.IPEndPoint(System.Net.IPAddress.Any, 15381)
-        Dim listener = New TcpListener(localEndPoint), ar As IAsyncResult
+        Dim localEndPoint As New IPEndPoint(IPAddress.Any, 15381)
+        Dim listener = New TcpListener(localEndPoint)
 
         bkgUpdate.ReportProgress(0, My.Resources.ConnectYourPhone)
         terminando = False
         listener.Start()
-        ar = listener.BeginAcceptSocket(AddressOf AcceptCallback, listener)
+        listener.BeginAcceptSocket(AddressOf AcceptCallback, listener)
         While Not terminando
         End While
         listener.Stop()
@@ -384,14 +383,14 @@ Public Class Formulario
             ReDim bytePeticion(80)
             retorno = handler.Receive(bytePeticion, 80, SocketFlags.None)
             If retorno <> 0 And bkgUpdate.IsBusy Then
-                strPeticion = System.Text.Encoding.ASCII.GetString(bytePeticion, 0, retorno)
+                strPeticion = Encoding.ASCII.GetString(bytePeticion, 0, retorno)
                 If strPeticion.Equals("s") Then
                     bkgUpdate.ReportProgress(100, My.Resources.UpdateCompleted)
                     terminando = True
-                ElseIf strPeticion.StartsWith("d") And Not strPeticion.Substring(1) = VERSIONCODE.ToString Then
+                ElseIf strPeticion.StartsWith("d") And Not strPeticion.Substring(1) = VERSIONCODE Then
                     bkgUpdate.ReportProgress(0, My.Resources.ErrWrongUpdater)
                     terminando = True
-                ElseIf strPeticion.Equals("d9") Then
+                ElseIf strPeticion.Equals("d" + VERSIONCODE) Then
                     streamDatos = cargaDatos()
                     If streamDatos IsNot Nothing Then
                         bkgUpdate.ReportProgress(0, My.Resources.SendingData + My.Resources.PleaseWait)
@@ -441,13 +440,11 @@ Public Class Formulario
     Public Function cargaImagen(UPC As String) As MemoryStream
         Dim cabecera(17) As Byte, bufer(1005) As Byte, retorno As MemoryStream = Nothing, tamano As UInt16
         Dim flujo As FileStream, longitud As Long, posicion, sigue As UInt32
-        Dim posicionH As UInt32
 
         Try
-            If lista.TryGetValue(UPC, posicionH) Then
+            If lista.TryGetValue(UPC, posicion) Then
                 flujo = File.OpenRead(carpetaBBDD & "Thumbnails.BLB")
                 longitud = flujo.Length
-                posicion = posicionH
                 retorno = New MemoryStream
                 While posicion <> 0
                     If longitud <= -512 + 1024 * posicion Then
