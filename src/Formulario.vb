@@ -140,54 +140,52 @@ Public Class Formulario
             conn.Open()
             tra = conn.BeginTransaction
             cmd = conn.CreateCommand
-            With cmd
-                cmd.CommandText = "CREATE TABLE android_metadata (locale TEXT);"
-                cmd.ExecuteNonQuery()
-                cmd.CommandText = "INSERT INTO android_metadata VALUES ('es_ES');"
-                cmd.ExecuteNonQuery()
-                cmd.CommandText = "CREATE TABLE discos (_id integer primary key autoincrement, id text, mediatypes text, upc text, collectionnumber integer, collectiontype text, title text, disttrait text, originaltitle text, countryoforigin text, productionyear integer, released text, runningtime integer, rating text, ratingdetails text, genres text, regions text, studios text, mediacompanies text, video text, audio text, subtitles text, actors text, credits text, overview text, eastereggs text, discs text, sorttitle text, purchaseprice text, purchaseplace text, purchasedate text, receivedasgift text, srp text, giftfrom text, parent text, contents text, loaninfoloaned text, loaninfouser text, notes text);"
-                cmd.ExecuteNonQuery()
-                cmd.CommandText = "INSERT INTO discos (id, mediatypes, upc, collectionnumber, collectiontype, title, disttrait, originaltitle, countryoforigin, productionyear, released, runningtime, rating, ratingdetails, genres, regions, studios, mediacompanies, video, audio, subtitles, srp, actors, credits, overview, eastereggs, discs, sorttitle, purchaseprice, purchaseplace, purchasedate, receivedasgift, giftfrom, parent, contents, loaninfoloaned, loaninfouser, notes) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?);"
+            cmd.CommandText = "CREATE TABLE android_metadata (locale TEXT);"
+            cmd.ExecuteNonQuery()
+            cmd.CommandText = "INSERT INTO android_metadata VALUES ('es_ES');"
+            cmd.ExecuteNonQuery()
+            cmd.CommandText = "CREATE TABLE discos (_id integer primary key autoincrement, id text, mediatypes text, upc text, collectionnumber integer, collectiontype text, title text, disttrait text, originaltitle text, countryoforigin text, productionyear integer, released text, runningtime integer, rating text, ratingdetails text, genres text, regions text, studios text, mediacompanies text, video text, audio text, subtitles text, actors text, credits text, overview text, eastereggs text, discs text, sorttitle text, purchaseprice text, purchaseplace text, purchasedate text, receivedasgift text, srp text, giftfrom text, parent text, contents text, loaninfoloaned text, loaninfouser text, notes text);"
+            cmd.ExecuteNonQuery()
+            cmd.CommandText = "INSERT INTO discos (id, mediatypes, upc, collectionnumber, collectiontype, title, disttrait, originaltitle, countryoforigin, productionyear, released, runningtime, rating, ratingdetails, genres, regions, studios, mediacompanies, video, audio, subtitles, srp, actors, credits, overview, eastereggs, discs, sorttitle, purchaseprice, purchaseplace, purchasedate, receivedasgift, giftfrom, parent, contents, loaninfoloaned, loaninfouser, notes) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?);"
 
-                cmd.Parameters.Add(p_id)
-                cmd.Parameters.Add(p_mediatypes)
-                cmd.Parameters.Add(p_upc)
-                cmd.Parameters.Add(p_collectionnumber)
-                cmd.Parameters.Add(p_collectiontype)
-                cmd.Parameters.Add(p_title)
-                cmd.Parameters.Add(p_disttrait)
-                cmd.Parameters.Add(p_originaltitle)
-                cmd.Parameters.Add(p_countryoforigin)
-                cmd.Parameters.Add(p_productionyear)
-                cmd.Parameters.Add(p_released)
-                cmd.Parameters.Add(p_runningtime)
-                cmd.Parameters.Add(p_rating)
-                cmd.Parameters.Add(p_ratingdetails)
-                cmd.Parameters.Add(p_genres)
-                cmd.Parameters.Add(p_regions)
-                cmd.Parameters.Add(p_studios)
-                cmd.Parameters.Add(p_mediacompanies)
-                cmd.Parameters.Add(p_video)
-                cmd.Parameters.Add(p_audio)
-                cmd.Parameters.Add(p_subtitles)
-                cmd.Parameters.Add(p_srp)
-                cmd.Parameters.Add(p_actors)
-                cmd.Parameters.Add(p_credits)
-                cmd.Parameters.Add(p_overview)
-                cmd.Parameters.Add(p_eastereggs)
-                cmd.Parameters.Add(p_discs)
-                cmd.Parameters.Add(p_sorttitle)
-                cmd.Parameters.Add(p_purchaseprice)
-                cmd.Parameters.Add(p_purchaseplace)
-                cmd.Parameters.Add(p_purchasedate)
-                cmd.Parameters.Add(p_receivedasgift)
-                cmd.Parameters.Add(p_giftfrom)
-                cmd.Parameters.Add(p_parent)
-                cmd.Parameters.Add(p_contents)
-                cmd.Parameters.Add(p_loaninfo_loaned)
-                cmd.Parameters.Add(p_loaninfo_user)
-                cmd.Parameters.Add(p_notes)
-            End With
+            cmd.Parameters.Add(p_id)
+            cmd.Parameters.Add(p_mediatypes)
+            cmd.Parameters.Add(p_upc)
+            cmd.Parameters.Add(p_collectionnumber)
+            cmd.Parameters.Add(p_collectiontype)
+            cmd.Parameters.Add(p_title)
+            cmd.Parameters.Add(p_disttrait)
+            cmd.Parameters.Add(p_originaltitle)
+            cmd.Parameters.Add(p_countryoforigin)
+            cmd.Parameters.Add(p_productionyear)
+            cmd.Parameters.Add(p_released)
+            cmd.Parameters.Add(p_runningtime)
+            cmd.Parameters.Add(p_rating)
+            cmd.Parameters.Add(p_ratingdetails)
+            cmd.Parameters.Add(p_genres)
+            cmd.Parameters.Add(p_regions)
+            cmd.Parameters.Add(p_studios)
+            cmd.Parameters.Add(p_mediacompanies)
+            cmd.Parameters.Add(p_video)
+            cmd.Parameters.Add(p_audio)
+            cmd.Parameters.Add(p_subtitles)
+            cmd.Parameters.Add(p_srp)
+            cmd.Parameters.Add(p_actors)
+            cmd.Parameters.Add(p_credits)
+            cmd.Parameters.Add(p_overview)
+            cmd.Parameters.Add(p_eastereggs)
+            cmd.Parameters.Add(p_discs)
+            cmd.Parameters.Add(p_sorttitle)
+            cmd.Parameters.Add(p_purchaseprice)
+            cmd.Parameters.Add(p_purchaseplace)
+            cmd.Parameters.Add(p_purchasedate)
+            cmd.Parameters.Add(p_receivedasgift)
+            cmd.Parameters.Add(p_giftfrom)
+            cmd.Parameters.Add(p_parent)
+            cmd.Parameters.Add(p_contents)
+            cmd.Parameters.Add(p_loaninfo_loaned)
+            cmd.Parameters.Add(p_loaninfo_user)
+            cmd.Parameters.Add(p_notes)
             For index As Integer = 0 To xmlColDVD.Count - 1
                 xmlDVD = xmlColDVD.Item(index)
                 bkgCargaXML.ReportProgress(CInt(index / xmlColDVD.Count * 100), My.Resources.Processing + " " + CInt(index / xmlColDVD.Count * 100).ToString + "% " + leeNodo(xmlDVD, "Title"))
@@ -449,18 +447,18 @@ Public Class Formulario
                 While posicion <> 0
                     If longitud <= -512 + 1024 * posicion Then
                         flujo.Close()
-                        GoTo noImage
+                        Return Nothing
                     End If
                     flujo.Seek(-512 + 1024 * posicion, SeekOrigin.Begin)
                     If flujo.Read(cabecera, 0, 18) <> 18 Then
                         flujo.Close()
-                        GoTo noImage
+                        Return Nothing
                     End If
                     tamano = BitConverter.ToUInt16(cabecera, 8)
                     sigue = BitConverter.ToUInt32(cabecera, 4)
                     If flujo.Read(bufer, 0, tamano) <> tamano Then
                         flujo.Close()
-                        GoTo noImage
+                        Return Nothing
                     End If
                     retorno.Write(bufer, 0, tamano)
                     posicion = sigue
@@ -486,8 +484,6 @@ Public Class Formulario
             Return Nothing
         End Try
         Return retorno
-noImage:
-        Return Nothing
     End Function
 
     Private Sub bkgUpdate_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles bkgUpdate.ProgressChanged
@@ -646,7 +642,7 @@ noImage:
                     caption = IIf(.Item(index).Attributes.GetNamedItem("Caption") Is Nothing, "", .Item(index).Attributes.GetNamedItem("Caption").InnerText)
                     If index <> 0 Then retorno += vbCrLf
                     retorno += caption
-                    GoTo next_iteration
+                    Continue For
                 End If
                 first = IIf(.Item(index).Attributes.GetNamedItem("FirstName") Is Nothing, "", .Item(index).Attributes.GetNamedItem("FirstName").InnerText)
                 middle = IIf(.Item(index).Attributes.GetNamedItem("MiddleName") Is Nothing, "", .Item(index).Attributes.GetNamedItem("MiddleName").InnerText)
@@ -664,7 +660,6 @@ noImage:
                 If role <> "" Then
                     retorno += " (" + role + ")"
                 End If
-next_iteration:
             Next
         End With
         Return retorno
